@@ -1,0 +1,11 @@
+Namespace Controls
+''' <summary>
+''' Open Graph values; they are written only when Type is not None.
+''' </summary>
+Public Class OpenGraphData
+    Public Property Image As String
+    Public Property Title As String
+    Public Property Type As OpenGraphContentType
+End Class
+
+End Namespace

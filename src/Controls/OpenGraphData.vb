@@ -1,6 +1,6 @@
 Namespace Controls
 ''' <summary>
-''' Open Graph values; they are written only when Type is not None.
+''' Open Graph values; they are written only when Type is not Unknown.
 ''' </summary>
 Public Class OpenGraphData
     Public Property Image As String

@@ -100,7 +100,7 @@ Public Class SEOOptimizer
             keywordsMeta.Content = Me.Keywords
             Me.Page.Header.Controls.Add(keywordsMeta)
         End If
-        If Not Me.OpenGraph.Type = OpenGraphContentType.None Then
+        If Not Me.OpenGraph.Type = OpenGraphContentType.Unknown Then
             ' The Open Graph title falls back to Title; the tag is omitted when both are empty.
             If Not String.IsNullOrEmpty(Me.OpenGraph.Title) Or Not String.IsNullOrEmpty(Me.Title) Then
                 Dim ogtitle As New HtmlMeta

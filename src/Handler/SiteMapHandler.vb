@@ -28,7 +28,7 @@ Namespace Handler
         Private Sub AddNodes(map As SiteMap, node As IPublishedContent)
             ' A page with no template, or with geenIndexatie checked, is skipped together with all
             ' of its children.
-            If node.TemplateId <> 0 AndAlso Not (m_context.HasField(node, "geenIndexatie") And m_context.IsChecked(node, "geenIndexatie")) Then
+            If node.TemplateId <> 0 AndAlso Not (m_context.HasField(node, "geenIndexatie") AndAlso m_context.IsChecked(node, "geenIndexatie")) Then
                 map.Items.Add(New SiteMapItem(Global.Umbraco.Web.PublishedContentExtensions.UrlAbsolute(node), node.UpdateDate))
 
                 For Each child As IPublishedContent In node.Children

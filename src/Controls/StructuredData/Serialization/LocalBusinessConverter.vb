@@ -82,7 +82,7 @@ Public Class LocalBusinessConverter
             writer.WritePropertyName("bestRating")
             writer.WriteValue(business.Rating.MaxRating)
             writer.WritePropertyName("ratingValue")
-            writer.WriteValue(business.Rating.Value)
+            writer.WriteValue(business.Rating.Rating)
             writer.WriteEndObject()
             writer.WriteEndObject()
         End If

@@ -42,7 +42,7 @@ Namespace Umbraco.Web
     Public Module ImageCropperTemplateExtensions
         <Extension()>
         Public Function GetCropUrl(content As IPublishedContent, propertyAlias As String, cropAlias As String) As String
-            Return content.GetCropUrl(propertyAlias:=propertyAlias, cropAlias:=cropAlias)
+            Return content.GetCropUrl(Nothing, Nothing, propertyAlias, cropAlias)
         End Function
 
         ''' <summary>

@@ -23,7 +23,10 @@ Public Class SiteHost
     ''' </summary>
     Public Shared Function RunInSite(test As Object, <CallerMemberName> Optional method As String = Nothing) As Boolean
         If HostingEnvironment.IsHosted Then Return False
-        If m_host Is Nothing Then m_host = CreateHost()
+        If m_host Is Nothing Then
+            m_host = CreateHost()
+            m_host.Invoke(GetType(SiteHost).FullName, NameOf(StartSite))
+        End If
         Dim failure As String = m_host.Invoke(test.GetType().FullName, method)
         If failure IsNot Nothing Then Throw New Sdk.XunitException(failure)
         Return True
@@ -42,17 +45,43 @@ Public Class SiteHost
             System.IO.File.Copy(Path.Combine(bin, name), Path.Combine(site, "bin", name))
         Next
         Directory.CreateDirectory(Path.Combine(site, "tests"))
-        For Each name In {"exact", "group", "base", "default", "registered"}
+        For Each name In {"exact", "group", "base", "default"}
             System.IO.File.WriteAllText(Path.Combine(site, "tests", name & ".ascx"), "<%@ Control Inherits=""CALRIBEX.Umbraco.Tests.ItemTemplate"" %>")
         Next
+        System.IO.File.WriteAllText(Path.Combine(site, "tests", "registered.ascx"), "<%@ Control Inherits=""CALRIBEX.Umbraco.Tests.TestBound"" %>")
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "Outer.master"), "<%@ Master Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><asp:ContentPlaceHolder ID=""Main"" runat=""server"" />")
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "Inner.master"), "<%@ Master MasterPageFile=""~/tests/Outer.master"" Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><asp:Content ContentPlaceHolderID=""Main"" runat=""server""><site:Footer runat=""server"" /></asp:Content><%@ Register TagPrefix=""site"" TagName=""Footer"" Src=""~/usercontrols/Footer.ascx"" %>")
         Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", site), SiteHost)
     End Function
 
+    ''' <summary>
+    ''' Two sites: localhost:8080 (pages, a blocked type, a page left out by geenIndexatie with a
+    ''' child, a folder without template, FAQ items, a not-found page) and 127.0.0.1:8080, which
+    ''' requires SSL.
+    ''' </summary>
+    Public Const Standard As String = "
+<website id=""1050"" nodeName=""Home"" template=""1"" updateDate=""2026-01-02T00:00:00"" isDoc=""""><title>Home</title><geenIndexatie>0</geenIndexatie><umbracoNaviHide>0</umbracoNaviHide><requireSSL>0</requireSSL><notFoundPage editor=""Umbraco.ContentPicker2"">1059</notFoundPage>
+  <page id=""1051"" nodeName=""About Us"" urlName=""about"" template=""1"" updateDate=""2026-01-03T00:00:00"" isDoc=""""><title>About title</title><umbracoNaviHide>0</umbracoNaviHide><faqItem id=""1052"" nodeName=""Q1"" isDoc="""" /></page>
+  <blocked id=""1053"" nodeName=""Blocked"" template=""1"" isDoc="""" />
+  <page id=""1054"" nodeName=""Hidden"" template=""1"" isDoc=""""><geenIndexatie>1</geenIndexatie><umbracoNaviHide>1</umbracoNaviHide><page id=""1055"" nodeName=""Under hidden"" template=""1"" isDoc="""" /></page>
+  <folder id=""1056"" nodeName=""Folder"" isDoc=""""><page id=""1057"" nodeName=""In folder"" template=""1"" isDoc="""" /></folder>
+  <faqItem id=""1058"" nodeName=""Q2"" isDoc="""" />
+  <page id=""1059"" nodeName=""Not found"" template=""1"" isDoc="""" />
+</website>
+<website id=""1200"" nodeName=""Secure"" template=""1"" isDoc=""""><requireSSL>1</requireSSL><faqItem id=""1201"" nodeName=""Other"" isDoc="""" /></website>
+<domains><domain name=""localhost:8080"" root=""1050"" /><domain name=""127.0.0.1:8080"" root=""1200"" /></domains>
+<templates><template id=""1"" path=""~/tests/Inner.master"" /></templates>"
+
     Public Overrides Function InitializeLifetimeService() As Object
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' The first request starts the site's application, before any test loads its own content.
+    ''' </summary>
+    Public Sub StartSite()
+        Request("http://localhost:8080/")
+    End Sub
 
     Public Function Invoke(typeName As String, method As String) As String
         Try

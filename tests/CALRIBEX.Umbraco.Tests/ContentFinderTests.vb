@@ -4,7 +4,7 @@ Public Class ContentFinderTests
     Private Shared Sub WriteRedirects(entries As String)
         Dim file As String = HttpRuntime.AppDomainAppPath & "Config/redirects.config"
         If entries Is Nothing Then System.IO.File.Delete(file) Else System.IO.File.WriteAllText(file, "<redirects>" & entries & "</redirects>")
-        GetType(RedirectContentFinder).GetField("m_redirects", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        GetType(RedirectContentFinder).GetField("m_redirects", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
     End Sub
 
     <Fact>

@@ -88,7 +88,7 @@ Public Class SiteHost
             Dim test As Type = GetType(SiteHost).Assembly.GetType(typeName)
             test.GetMethod(method).Invoke(Activator.CreateInstance(test), Nothing)
             Return Nothing
-        Catch ex As Reflection.TargetInvocationException
+        Catch ex As TargetInvocationException
             Return ex.InnerException.ToString()
         End Try
     End Function
@@ -131,7 +131,7 @@ Public Class SiteHost
     Public Shared Function Render(build As Action(Of Page, Control)) As String
         Dim page As New TestPage(build)
         page.ProcessRequest(HttpContext.Current)
-        Return DirectCast(HttpContext.Current.Request.GetType().GetProperty("WorkerRequest", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(HttpContext.Current.Request), Worker).Flush()
+        Return DirectCast(HttpContext.Current.Request.GetType().GetProperty("WorkerRequest", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(HttpContext.Current.Request), Worker).Flush()
     End Function
 
     ''' <summary>

@@ -50,7 +50,7 @@ Public Class SiteHost
         Next
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "registered.ascx"), "<%@ Control Inherits=""CALRIBEX.Umbraco.Tests.TestBound"" %>")
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "Outer.master"), "<%@ Master Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><asp:ContentPlaceHolder ID=""Main"" runat=""server"" />")
-        System.IO.File.WriteAllText(Path.Combine(site, "tests", "Inner.master"), "<%@ Master MasterPageFile=""~/tests/Outer.master"" Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><asp:Content ContentPlaceHolderID=""Main"" runat=""server""><site:Footer runat=""server"" /></asp:Content><%@ Register TagPrefix=""site"" TagName=""Footer"" Src=""~/usercontrols/Footer.ascx"" %>")
+        System.IO.File.WriteAllText(Path.Combine(site, "tests", "Inner.master"), "<%@ Master MasterPageFile=""~/tests/Outer.master"" Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><%@ Register TagPrefix=""site"" TagName=""Footer"" Src=""~/usercontrols/Footer.ascx"" %><asp:Content ContentPlaceHolderID=""Main"" runat=""server""><site:Footer runat=""server"" /></asp:Content>")
         Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", site), SiteHost)
     End Function
 

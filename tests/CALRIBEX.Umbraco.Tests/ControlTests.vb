@@ -39,11 +39,11 @@ Public Class ControlTests
     Public Sub PicksATemplatePerItemTypeInOrder()
         If SiteHost.RunInSite(Me) Then Return
         Dim list As New DynamicTemplatedListControl With {.TemplateGroupName = "TESTGROUP", .DefaultTemplateLocation = "~/tests/default.ascx"}
-        list.AddTemplate(GetType(FAQItem), "~/tests/exact.ascx")
+        list.AddTemplate(GetType(TestTeaser), "~/tests/exact.ascx")
         list.AddTemplate(GetType(ValueType), "~/tests/base.ascx")
-        list.DataSource = New Object() {New FAQItem("q", "a"), New TestTeaser, 7, "text", Nothing}
+        list.DataSource = New Object() {New TestTeaser, 7, 8L, "text", Nothing}
         Dim html As String = Render(Sub(page, form) page.Controls.Add(list))
-        Assert.Contains("</form>[exact=CALRIBEX.Umbraco.FAQItem][group=teaser][base=7][default=text]", html)
+        Assert.Contains("</form>[exact=teaser][group=7][base=8][default=text]", html)
         Assert.Equal(4, list.ItemCount)
     End Sub
 

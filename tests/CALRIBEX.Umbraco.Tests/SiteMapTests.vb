@@ -12,7 +12,7 @@ Public Class SiteMapTests
     <Fact>
     Public Sub ServesAnEmptySitemapWhenTheWebsiteHasGeenIndexatie()
         If SiteHost.RunInSite(Me) Then Return
-        SiteHost.Load(SiteHost.Standard.Replace("<geenIndexatie>0</geenIndexatie>", "<geenIndexatie>1</geenIndexatie>"))
+        SiteHost.Load("<website id=""1"" nodeName=""Site"" isDoc=""""><geenIndexatie>1</geenIndexatie><page id=""2"" nodeName=""Start"" template=""1"" isDoc=""""><geenIndexatie>0</geenIndexatie></page></website><domains><domain name=""localhost:8080"" root=""2"" /></domains>")
         Assert.DoesNotContain("<url>", SiteHost.Request("http://localhost:8080/sitemap.xml").Body)
     End Sub
 End Class

@@ -4,6 +4,7 @@ Imports CALRIBEX.Umbraco.Controls
 
 <Assembly: Template("TestGroup", GetType(CALRIBEX.Umbraco.Tests.TestTeaser), "~/tests/group.ascx")>
 <Assembly: Template("testgroup", GetType(CALRIBEX.Umbraco.Tests.TestTeaser), "~/tests/exact.ascx")>
+<Assembly: Template("TestGroup", GetType(Integer), "~/tests/group.ascx")>
 
 ' Controls and types that the tests' content and markup name.
 

@@ -72,11 +72,11 @@ Namespace Examine
             m_indexer = indexer
         End Sub
 
-        Public Function CreateSearchCriteria() As LuceneSearchCriteria
-            Return New LuceneSearchCriteria
+        Public Function CreateSearchCriteria() As QueryCriteria
+            Return New QueryCriteria
         End Function
 
-        Public Function Search(criteria As LuceneSearchCriteria) As IEnumerable(Of SearchResult)
+        Public Function Search(criteria As QueryCriteria) As IEnumerable(Of SearchResult)
             Return (From d In m_indexer.Documents Where criteria.IsMatch(d.Value) Select New SearchResult(d.Key)).ToList()
         End Function
     End Class
@@ -100,15 +100,15 @@ End Namespace
 Namespace Examine.SearchCriteria
 
     Public Interface IBooleanOperation
-        ReadOnly Property [And] As LuceneSearchCriteria
-        Function Compile() As LuceneSearchCriteria
+        ReadOnly Property [And] As QueryCriteria
+        Function Compile() As QueryCriteria
     End Interface
 
     ''' <summary>
     ''' Clauses that must all hold; a clause holds when one of its fields has one of its values as a
     ''' whole term, ignoring case.
     ''' </summary>
-    Public Class LuceneSearchCriteria
+    Public Class QueryCriteria
         Implements IBooleanOperation
 
         Private ReadOnly m_clauses As New List(Of KeyValuePair(Of String(), String()))
@@ -122,13 +122,13 @@ Namespace Examine.SearchCriteria
             Return Me
         End Function
 
-        Public ReadOnly Property [And] As LuceneSearchCriteria Implements IBooleanOperation.And
+        Public ReadOnly Property [And] As QueryCriteria Implements IBooleanOperation.And
             Get
                 Return Me
             End Get
         End Property
 
-        Public Function Compile() As LuceneSearchCriteria Implements IBooleanOperation.Compile
+        Public Function Compile() As QueryCriteria Implements IBooleanOperation.Compile
             Return Me
         End Function
 

@@ -38,11 +38,17 @@ Namespace Umbraco.Web.Routing
             End Get
         End Property
 
+        Private m_finder As IContentFinder
+
         Public Sub SetFinder(finder As IContentFinder)
-            Me.Finder = finder
+            m_finder = finder
         End Sub
 
-        Public Property Finder As IContentFinder
+        Public ReadOnly Property Finder As IContentFinder
+            Get
+                Return m_finder
+            End Get
+        End Property
     End Class
 
 End Namespace

@@ -51,6 +51,7 @@ Public Class SiteHost
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "registered.ascx"), "<%@ Control Inherits=""CALRIBEX.Umbraco.Tests.TestBound"" %>")
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "Outer.master"), "<%@ Master Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><asp:ContentPlaceHolder ID=""Main"" runat=""server"" />")
         System.IO.File.WriteAllText(Path.Combine(site, "tests", "Inner.master"), "<%@ Master MasterPageFile=""~/tests/Outer.master"" Inherits=""CALRIBEX.Umbraco.Tests.CountingMaster"" %><%@ Register TagPrefix=""site"" TagName=""Footer"" Src=""~/usercontrols/Footer.ascx"" %><asp:Content ContentPlaceHolderID=""Main"" runat=""server""><site:Footer runat=""server"" /></asp:Content>")
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Directory.Delete(site, True)
         Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", site), SiteHost)
     End Function
 

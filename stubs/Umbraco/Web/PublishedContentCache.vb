@@ -295,7 +295,8 @@ Namespace Umbraco.Web.PublishedCache
                         Dim media As New List(Of IPublishedContent)
                         For Each part In m_text.Split(","c)
                             Dim id As Integer
-                            If Integer.TryParse(part, id) AndAlso m_cache.GetMediaById(id) IsNot Nothing Then media.Add(m_cache.GetMediaById(id))
+                            Dim item As IPublishedContent = If(Integer.TryParse(part, id), m_cache.GetMediaById(id), Nothing)
+                            If item IsNot Nothing Then media.Add(item)
                         Next
                         If media.Count > 1 Then Return media
                         Return media.FirstOrDefault()

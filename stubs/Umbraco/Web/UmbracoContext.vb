@@ -77,9 +77,8 @@ Namespace Umbraco.Web
             Dim media As New List(Of IPublishedContent)
             For Each id In ids
                 Dim value As Integer
-                If Integer.TryParse(Convert.ToString(id), value) AndAlso ApplicationContext.Current.ContentCache.GetMediaById(value) IsNot Nothing Then
-                    media.Add(ApplicationContext.Current.ContentCache.GetMediaById(value))
-                End If
+                Dim item As IPublishedContent = If(Integer.TryParse(Convert.ToString(id), value), ApplicationContext.Current.ContentCache.GetMediaById(value), Nothing)
+                If item IsNot Nothing Then media.Add(item)
             Next
             Return media
         End Function

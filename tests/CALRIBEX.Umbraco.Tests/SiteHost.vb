@@ -16,6 +16,7 @@ Public Class SiteHost
     Inherits MarshalByRefObject
 
     Private Shared m_host As SiteHost
+    Private Shared m_worker As Worker
 
     ''' <summary>
     ''' Outside the site's domain, runs the calling test method in it and returns True; inside,
@@ -107,12 +108,11 @@ Public Class SiteHost
     ''' <summary>
     ''' Makes the current request, with its Umbraco context, for url.
     ''' </summary>
-    Public Shared Function Context(url As String, Optional method As String = "GET", Optional body As String = "") As Worker
-        Dim worker As New Worker(method, New Uri(url), body)
-        HttpContext.Current = New HttpContext(worker)
+    Public Shared Sub Context(url As String, Optional method As String = "GET", Optional body As String = "")
+        m_worker = New Worker(method, New Uri(url), body)
+        HttpContext.Current = New HttpContext(m_worker)
         UmbracoContext.EnsureContext(New HttpContextWrapper(HttpContext.Current), ApplicationContext.Current)
-        Return worker
-    End Function
+    End Sub
 
     ''' <summary>
     ''' A routing request for url, with the content it is assigned.
@@ -132,7 +132,7 @@ Public Class SiteHost
     Public Shared Function Render(build As Action(Of Page, Control)) As String
         Dim page As New TestPage(build)
         page.ProcessRequest(HttpContext.Current)
-        Return DirectCast(HttpContext.Current.Request.GetType().GetProperty("WorkerRequest", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(HttpContext.Current.Request), Worker).Flush()
+        Return m_worker.Flush()
     End Function
 
     ''' <summary>

@@ -103,11 +103,7 @@ Namespace Umbraco.Web.PublishedCache
             Dim slash As Integer = route.IndexOf("/"c)
             Dim segments As String() = route.Substring(slash + 1).Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim starts As IEnumerable(Of IPublishedContent) = m_roots
-            If slash > 0 Then
-                starts = {GetById(CInt(route.Substring(0, slash)))}
-            ElseIf slash < 0 Then
-                starts = {GetById(CInt(route))}
-            End If
+            If slash > 0 Then starts = {GetById(CInt(route.Substring(0, slash)))}
             For Each start In starts.Where(Function(s) s IsNot Nothing)
                 Dim node As IPublishedContent = start
                 For Each segment In segments

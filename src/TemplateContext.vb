@@ -653,8 +653,9 @@ Public Class TemplateContext
     Public Function GetTextArray(content As IPublishedContent, name As String) As IEnumerable(Of String)
         Dim value As String = GetText(content, name)
         ' The stored text is parsed as a JSON array of strings. Null and empty entries are dropped
-        ' from the result.
+        ' from the result; an empty field gives an empty list.
         Dim lst = JsonConvert.DeserializeObject(Of List(Of String))(value)
+        If lst Is Nothing Then Return New List(Of String)
         Return lst.Where(Function(i) Not String.IsNullOrEmpty(i))
     End Function
 
@@ -775,12 +776,11 @@ Public Class TemplateContext
 
 
     ''' <summary>
-    ''' This replaces the stored model but leaves m_isModelSet unchanged. On an instance built with
-    ''' the parameterless constructor, Content keeps returning the request's assigned item and
-    ''' ignores the value set here.
+    ''' This replaces the stored model, so Content returns the value set here from then on.
     ''' </summary>
     Protected Overridable Sub SetNode(value As IPublishedContent)
         m_content = value
+        m_isModelSet = True
     End Sub
 
     Private Sub IPageElement_SetNode(value As IPublishedContent) Implements IPageElement.SetNode

@@ -84,15 +84,17 @@ Public Class WebsiteHelper
                 ' The second check inside the lock stops a thread that waited from scanning
                 ' again.
                 If m_templates Is Nothing Then
-                    m_templates = New Dictionary(Of String, Dictionary(Of Type, String))
+                    ' Filled before it is published, so a thread that skips the lock never reads
+                    ' it half-built.
+                    Dim templates As New Dictionary(Of String, Dictionary(Of Type, String))
                     For Each assembly As Assembly In BuildManager.GetReferencedAssemblies
                         For Each attribute As CALRIBEX.Umbraco.Attribute.TemplateAttribute In assembly.GetCustomAttributes(Of CALRIBEX.Umbraco.Attribute.TemplateAttribute)
                             ' Lowering the name puts Header and header in the same group.
                             Dim tg As String = attribute.GroupName.ToLower
-                            If Not m_templates.ContainsKey(tg) Then
-                                m_templates.Add(tg, New Dictionary(Of Type, String))
+                            If Not templates.ContainsKey(tg) Then
+                                templates.Add(tg, New Dictionary(Of Type, String))
                             End If
-                            Dim m As Dictionary(Of Type, String) = m_templates.Item(tg)
+                            Dim m As Dictionary(Of Type, String) = templates.Item(tg)
                             ' When two attributes map the same type in one group, the first
                             ' one read is kept.
                             If Not m.ContainsKey(attribute.Type) Then
@@ -100,6 +102,7 @@ Public Class WebsiteHelper
                             End If
                         Next
                     Next
+                    m_templates = templates
                 End If
             End SyncLock
         End If
@@ -206,7 +209,9 @@ Public Class WebsiteHelper
         If Not url.StartsWith("http://") And Not url.StartsWith("https://") Then
             Return False
         End If
-        Dim a As Uri = New Uri(url)
+        Dim a As Uri = Nothing
+        ' A malformed URL, such as one without a host, is not external.
+        If Not Uri.TryCreate(url, UriKind.Absolute, a) Then Return False
         ' Compares hosts only, ignoring case, port and scheme, so another port on the same
         ' host counts as internal.
         Return Not String.Equals(a.DnsSafeHost, HttpContext.Current.Request.Url.DnsSafeHost, StringComparison.InvariantCultureIgnoreCase)
@@ -291,8 +296,8 @@ Public Class WebsiteHelper
     End Function
 
     Public Shared Function GetContent(content As IPublishedContent, ParamArray documentType() As String) As IEnumerable(Of IPublishedContent)
-        ' Without an Umbraco context no search runs and an empty list is returned.
-        If UmbracoContext.Current Is Nothing Then Return New List(Of IPublishedContent)
+        ' Without an Umbraco context or a node no search runs and an empty list is returned.
+        If UmbracoContext.Current Is Nothing OrElse content Is Nothing Then Return New List(Of IPublishedContent)
 
         Dim h As UmbracoHelper = New UmbracoHelper(UmbracoContext.Current)
 

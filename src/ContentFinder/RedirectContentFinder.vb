@@ -42,7 +42,8 @@ Namespace ContentFinder
 		''' Loads the redirects-config into the internal dictionary
 		''' </summary>
 		Private Shared Sub LoadDictionary()
-			m_redirects = New Dictionary(Of String, String)()
+			' Filled before it is published, so a thread that skips the lock never reads it half-built.
+			Dim redirects As New Dictionary(Of String, String)()
 			Dim redirectsConfig As String = HttpContext.Current.Server.MapPath("~/Config/redirects.config")
 			' A missing config file leaves an empty dictionary and no redirects.
 			If File.Exists(redirectsConfig) = True Then
@@ -57,14 +58,15 @@ Namespace ContentFinder
 						' Keys are stored lowercased. If a key appears twice, the later entry
 						' wins.
 						Dim keyLower As String = [key].Value.ToLower()
-						If Not m_redirects.ContainsKey(keyLower) Then
-							m_redirects.Add(keyLower, value.Value)
+						If Not redirects.ContainsKey(keyLower) Then
+							redirects.Add(keyLower, value.Value)
 						Else
-							m_redirects(keyLower) = value.Value
+							redirects(keyLower) = value.Value
 						End If
 					End If
 				Next
 			End If
+			m_redirects = redirects
 		End Sub
 
 		Public Function TryFindContent(contentRequest As PublishedContentRequest) As Boolean Implements IContentFinder.TryFindContent
@@ -101,9 +103,9 @@ Namespace ContentFinder
 						found = foundUri.ToString().Replace(foundUri.Query, "?" & querystringCollection.ToString())
 
 					Else
-						' When the target has no query string, the request's lowercased query is
-						' appended as it stands.
-						found += query
+						' When the target has no query string, the request's query is appended as it
+						' stands.
+						found += requestUri.Query
 					End If
 
 				End If

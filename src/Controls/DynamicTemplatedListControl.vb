@@ -88,8 +88,8 @@ Namespace Controls
                 Dim templateLocation As String = Nothing
 
 				' Resolution order: an exact type registered with AddTemplate, then the template
-				' group, then a registered base type or interface, and finally
-				' DefaultTemplateLocation. The first non-empty location wins.
+				' group, then a registered base type or interface, then a base type in the template
+				' group, and finally DefaultTemplateLocation. The first non-empty location wins.
 				If m_templates.ContainsKey(objType) = True Then
 					'The template for this datasource type is specified
 					templateLocation = m_templates(objType)
@@ -102,7 +102,7 @@ Namespace Controls
                     templateLocation = (From m_template In m_templates Where m_template.Key.IsAssignableFrom(objType) Select m_template).FirstOrDefault().Value
 
                     'If no default image is found, try to use the one in the TemplateGroupName
-                    If String.IsNullOrEmpty(templateLocation) AndAlso String.IsNullOrEmpty(TemplateGroupName) = True Then
+                    If String.IsNullOrEmpty(templateLocation) AndAlso String.IsNullOrEmpty(TemplateGroupName) = False Then
                         templateLocation = WebsiteHelper.GetTemplate(TemplateGroupName, objType)
                     End If
                 End If

@@ -32,7 +32,7 @@ Namespace Controls
 				' ClientID is used as the element id so that client script can locate the data.
 				writer.Write("<script type=""application/json"" id=""" & ClientID & """>")
 				' Types with a JsonConverter attribute, such as LocalEvent, use that converter.
-				Dim data As String = JsonConvert.SerializeObject(DataSource)
+				Dim data As String = JsonConvert.SerializeObject(DataSource, New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeHtml})
 				writer.Write(data)
 				writer.Write("</script>")
 			End If

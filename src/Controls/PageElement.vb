@@ -283,9 +283,6 @@ Public Class DynamicContentBuilder
     Private m_isRootNode As Boolean
     Private m_rootNodeAlias As String
     Private m_maxAmountOfElements As Integer
-    ''' <summary>
-    ''' Only ever incremented, never reset.
-    ''' </summary>
     Private m_itemCount As Integer
     ''' <summary>
     ''' Declared without a type, so held as Object and read through CBool.
@@ -409,8 +406,9 @@ Public Class DynamicContentBuilder
     ''' <remarks></remarks>
     Protected Overrides Sub CreateChildControls()
         Dim container = GetChildNodesContainer()
-        ' Cleared first so repeated calls from SetContent don't duplicate controls.
+        ' Cleared first so repeated calls from SetContent don't duplicate controls or counts.
         container.Controls.Clear()
+        m_itemCount = 0
         If TypeOf Me Is IPageEndElement Then
             'If an endelement has been marked, no child nodes will be processed.
             m_isChildControlsCreated = True

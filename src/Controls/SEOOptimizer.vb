@@ -64,6 +64,7 @@ Public Class SEOOptimizer
 
 #Region "Protected API"
     Protected Overrides Sub OnInit(e As EventArgs)
+        MyBase.OnInit(e)
         ' Registered during init so other controls can set values before PreRender writes them.
         HttpContext.Current.Items(GetType(SEOOptimizer)) = Me
     End Sub
@@ -140,7 +141,7 @@ Public Class SEOOptimizer
 
     ''' <summary>
     ''' Uses a default JsonSerializer, so only converters declared on the serialized types
-    ''' themselves apply.
+    ''' themselves apply. HTML characters in strings are escaped, so no value can close the script.
     ''' </summary>
     Protected Overrides Sub Render(writer As HtmlTextWriter)
         'Render the structured data as a JSON object if applicable
@@ -148,7 +149,7 @@ Public Class SEOOptimizer
             Dim sb As New StringBuilder
             sb.Append("<script type=""application/ld+json"">")
             Dim sw As New System.IO.StringWriter(sb)
-            Dim jsonWriter = New Newtonsoft.Json.JsonTextWriter(sw)
+            Dim jsonWriter = New Newtonsoft.Json.JsonTextWriter(sw) With {.StringEscapeHandling = Newtonsoft.Json.StringEscapeHandling.EscapeHtml}
             Dim jser As New Newtonsoft.Json.JsonSerializer()
             jser.Serialize(jsonWriter, Me.StructuredDataObject)
             ' Flush moves buffered JSON into sb before the closing tag is appended.

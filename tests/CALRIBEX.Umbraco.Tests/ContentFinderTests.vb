@@ -69,7 +69,7 @@ Public Class ContentFinderTests
         SiteHost.Load(SiteHost.Standard)
         WriteRedirects("<add key=""http://localhost:8080/page?x=1"" value=""/first"" /><add key=""/PAGE?x=1"" value=""/second"" /><add key=""/page"" value=""/third"" /><add key=""/promo"" value=""/landing?a=1&amp;b=1"" />")
         Dim finder As New RedirectContentFinder
-        For Each pair In {({"http://localhost:8080/page?x=1", "/first?x=1"}), ({"http://localhost:8080/Page?X=1", "/second?x=1"}), ({"http://localhost:8080/Page?y=2", "/third?y=2"}), ({"http://localhost:8080/promo?a=2&c=3", "http://localhost:8080/landing?a=2&b=1&c=3"})}
+        For Each pair In {({"http://localhost:8080/page?x=1", "/first?x=1"}), ({"http://localhost:8080/Page?X=1", "/second?X=1"}), ({"http://localhost:8080/Page?y=2", "/third?y=2"}), ({"http://localhost:8080/promo?a=2&c=3", "http://localhost:8080/landing?a=2&b=1&c=3"})}
             Dim request = SiteHost.Route(pair(0))
             Assert.True(finder.TryFindContent(request))
             Assert.Equal(pair(1), request.RedirectUrl)

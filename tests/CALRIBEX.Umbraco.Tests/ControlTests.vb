@@ -23,8 +23,8 @@ Public Class ControlTests
     <Fact>
     Public Sub EmbedsItsDataSourceAsJson()
         If SiteHost.RunInSite(Me) Then Return
-        Dim html As String = Render(Sub(page, form) page.Controls.Add(New EmbeddedJsonObject With {.ID = "data", .DataSource = New With {.id = 1, .name = "a"}}))
-        Assert.Contains("<script type=""application/json"" id=""data"">{""id"":1,""name"":""a""}</script>", html)
+        Dim html As String = Render(Sub(page, form) page.Controls.Add(New EmbeddedJsonObject With {.ID = "data", .DataSource = New With {.id = 1, .name = "a</script>"}}))
+        Assert.Contains("<script type=""application/json"" id=""data"">{""id"":1,""name"":""a\u003c/script\u003e""}</script>", html)
     End Sub
 
     <Fact>
@@ -42,8 +42,12 @@ Public Class ControlTests
         list.AddTemplate(GetType(TestTeaser), "~/tests/exact.ascx")
         list.AddTemplate(GetType(ValueType), "~/tests/base.ascx")
         list.DataSource = New Object() {New TestTeaser, 7, 8L, "text", Nothing}
-        Dim html As String = Render(Sub(page, form) page.Controls.Add(list))
-        Assert.Contains("</form>[exact=teaser][group=7][base=8][default=text]", html)
+        Dim inGroup As New DynamicTemplatedListControl With {.TemplateGroupName = "TESTGROUP", .DataSource = {New TestSubTeaser}}
+        Dim html As String = Render(Sub(page, form)
+                                        page.Controls.Add(list)
+                                        page.Controls.Add(inGroup)
+                                    End Sub)
+        Assert.Contains("</form>[exact=teaser][group=7][base=8][default=text][group=teaser]", html)
         Assert.Equal(4, list.ItemCount)
     End Sub
 

@@ -40,10 +40,11 @@ Public Class SEOOptimizerTests
     <Fact>
     Public Sub RendersStructuredDataAsJsonLd()
         If SiteHost.RunInSite(Me) Then Return
-        Dim business As New LocalBusiness With {.Type = LocalBusinessType.Hotel, .Name = "Inn", .Coordinates = New Geo With {.Latitude = 52.1D, .Longitude = 4.3D},
+        Dim business As New LocalBusiness With {.Type = LocalBusinessType.Hotel, .Name = "Inn</script>", .Coordinates = New Geo With {.Latitude = 52.1D, .Longitude = 4.3D},
             .Address = New PostalAddress With {.Street = "Quay 1", .City = "Seaside", .Region = "Coast", .PostalCode = "1234", .Country = "NL"}, .Rating = New Rating With {.Rating = 4.5D, .MaxRating = 5D}}
         Dim html As String = Head(New SEOOptimizer With {.StructuredDataObject = business})
         Assert.Contains("<script type=""application/ld+json"">{""@context"":""http://schema.org"",""@type"":""Hotel"",", html)
+        Assert.Contains("""name"":""Inn\u003c/script\u003e""", html)
         Assert.Contains("""address"":{""@type"":""PostalAddress"",""streetAddress"":""Quay 1"",""addressLocality"":""Seaside"",""addressRegion"":""Coast"",""postalCode"":""1234"",""addressCountry"":""NL""}", html)
         Assert.Contains("""geo"":{""@type"":""GeoCoordinates"",""latitude"":52.1,""longitude"":4.3}", html)
         Assert.Contains("""reviewRating"":{""@type"":""Rating"",""bestRating"":5.0,""ratingValue"":4.5}", html)

@@ -14,6 +14,10 @@ Public Class TestTeaser
     End Function
 End Class
 
+Public Class TestSubTeaser
+    Inherits TestTeaser
+End Class
+
 Public Class ItemTemplate
     Inherits Template
 

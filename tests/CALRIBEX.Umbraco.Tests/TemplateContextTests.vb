@@ -39,6 +39,9 @@ c [b]</formatted><list>[""x"", """", ""y""]</list><date>2026-03-04</date><check>
         Assert.Equal(3, context.GetChildByDocumentType("other").Id)
         Assert.True(context.HasValue("text") AndAlso context.HasField("empty") AndAlso Not context.HasValue("empty") AndAlso Not context.HasField("nope"))
         Assert.Equal(1, New TemplateContext(3).ItemIndex)
+        Dim element As Controls.IPageElement = New TemplateContext
+        element.SetNode(context.GetNode("internal"))
+        Assert.Equal(2, DirectCast(element, TemplateContext).Content.Id)
     End Sub
 
     <Fact>
@@ -62,6 +65,7 @@ c [b]</formatted><list>[""x"", """", ""y""]</list><date>2026-03-04</date><check>
         Assert.Equal("", context.GetUrl("empty"))
         Assert.Null(context.GetDate("empty"))
         Assert.Empty(context.GetNodes("empty"))
+        Assert.Empty(context.GetTextArray("empty"))
         Assert.Equal(0, context.GetImageCount("empty"))
     End Sub
 

@@ -18,6 +18,8 @@ Public Class WebsiteHelperTests
         Assert.Equal({1052, 1058}, WebsiteHelper.GetContent("faqItem").Select(Function(n) n.Id))
         Assert.Equal({1052}, WebsiteHelper.GetContent(WebsiteHelper.GetRootNode().Children.First(), "faqItem").Select(Function(n) n.Id))
         Assert.Equal({1052, 1053, 1058}, WebsiteHelper.GetContent("faqItem", "blocked").Select(Function(n) n.Id))
+        SiteHost.Context("http://example.net/")
+        Assert.Empty(WebsiteHelper.GetContent("faqItem"))
 
         HttpContext.Current = Nothing
         Assert.Empty(WebsiteHelper.GetContent(New Global.Umbraco.Web.UmbracoHelper().TypedContent(1050), "faqItem"))

@@ -13,7 +13,7 @@ Namespace ContentFinder
 			If docRequest.HasDomain = True Then
 				' With a domain, the route is the domain's root content id followed by the
 				' domain-relative path. For example, root 1050 and "/about" give "1050/about".
-				route = (docRequest.UmbracoDomain.RootContentId.ToString() + DomainHelper.PathRelativeToDomain(docRequest.DomainUri, docRequest.Uri.GetAbsolutePathDecoded()))
+				route = docRequest.UmbracoDomain.RootContentId.ToString() + DomainHelper.PathRelativeToDomain(docRequest.DomainUri, docRequest.Uri.GetAbsolutePathDecoded())
 			Else
 				route = docRequest.Uri.GetAbsolutePathDecoded()
 			End If

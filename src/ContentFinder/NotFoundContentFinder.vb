@@ -9,8 +9,6 @@ Namespace ContentFinder
 		Implements IContentFinder
 
 		Public Function TryFindContent(docRequest As PublishedContentRequest) As Boolean Implements IContentFinder.TryFindContent
-			Dim helper = New UmbracoHelper(UmbracoContext.Current)
-
 			Dim website As IPublishedContent = WebsiteHelper.GetWebsite()
 
 			If website IsNot Nothing Then
@@ -18,7 +16,7 @@ Namespace ContentFinder
 				' The property must hold published content. A bare ID or any other value leaves
 				' the request unchanged.
 				If notFoundPage IsNot Nothing AndAlso notFoundPage.HasValue = True AndAlso TypeOf notFoundPage.Value Is IPublishedContent Then
-					docRequest.PublishedContent = TryCast((notFoundPage.Value), IPublishedContent)
+					docRequest.PublishedContent = TryCast(notFoundPage.Value, IPublishedContent)
 					docRequest.SetResponseStatus(404)
 				End If
 			End If

@@ -49,9 +49,7 @@ Namespace ContentFinder
 			If File.Exists(redirectsConfig) = True Then
 				Dim redirectsElement = XElement.Load(redirectsConfig)
 
-				Dim elements As IEnumerable(Of XElement) = From m In redirectsElement.Elements() Select m
-
-				For Each element As XElement In elements
+				For Each element As XElement In redirectsElement.Elements()
 					Dim [key] As XAttribute = element.Attribute("key")
 					Dim value As XAttribute = element.Attribute("value")
 					If [key] IsNot Nothing AndAlso value IsNot Nothing AndAlso Not String.IsNullOrEmpty([key].Value) AndAlso Not String.IsNullOrEmpty(value.Value) Then
@@ -71,27 +69,27 @@ Namespace ContentFinder
 
 		Public Function TryFindContent(contentRequest As PublishedContentRequest) As Boolean Implements IContentFinder.TryFindContent
 			Dim requestUri As Uri = HttpContext.Current.Request.Url
-			Dim pathAndQuery = requestUri.GetLeftPart(UriPartial.Path)
-			Dim pathAndQueryLower = requestUri.AbsolutePath.ToLower()
+			Dim leftPart = requestUri.GetLeftPart(UriPartial.Path)
+			Dim pathLower = requestUri.AbsolutePath.ToLower()
 			Dim query = requestUri.Query.ToLower()
 
 			Dim found As String = Nothing
 			' Lookup order: full left part plus query, then lowercased path plus query, then each
 			' of those without the query. The first match wins.
-			If ((Not [String].IsNullOrEmpty(query)) AndAlso Redirects.ContainsKey(pathAndQuery + query)) Then
-				found = Redirects(pathAndQuery + query)
-			ElseIf ((Not [String].IsNullOrEmpty(query)) AndAlso Redirects.ContainsKey(pathAndQueryLower + query)) Then
-				found = Redirects(pathAndQueryLower + query)
-			ElseIf (Redirects.ContainsKey(pathAndQuery)) Then
-				found = Redirects(pathAndQuery)
-			ElseIf (Redirects.ContainsKey(pathAndQueryLower)) Then
-				found = Redirects(pathAndQueryLower)
+			If Not String.IsNullOrEmpty(query) AndAlso Redirects.ContainsKey(leftPart + query) Then
+				found = Redirects(leftPart + query)
+			ElseIf Not String.IsNullOrEmpty(query) AndAlso Redirects.ContainsKey(pathLower + query) Then
+				found = Redirects(pathLower + query)
+			ElseIf Redirects.ContainsKey(leftPart) Then
+				found = Redirects(leftPart)
+			ElseIf Redirects.ContainsKey(pathLower) Then
+				found = Redirects(pathLower)
 			End If
 
-			If ((Not [String].IsNullOrEmpty(found))) Then
-				If ((Not [String].IsNullOrEmpty(query))) Then
+			If Not String.IsNullOrEmpty(found) Then
+				If Not String.IsNullOrEmpty(query) Then
 					Dim foundUri As New Uri(WebsiteHelper.ToAbsoluteUrl(found))
-					If ((Not [String].IsNullOrEmpty(foundUri.Query))) Then
+					If Not String.IsNullOrEmpty(foundUri.Query) Then
 						' Request parameters overwrite same-named ones in the target. For example,
 						' "/new?a=1" requested with "?a=2&b=3" gives "a=2&b=3".
 						Dim querystringCollection As NameValueCollection = HttpUtility.ParseQueryString(foundUri.Query)

@@ -14,7 +14,7 @@ Public Class SearchableApplication
         Dim path As String = e.Fields("path")
         ' Each comma-separated id is wrapped in pipes, so path "-1,1050,1100" gives "|-1| |1050|
         ' |1100|", letting searches match a whole id.
-        Dim searchablePath As String = String.Join(" ", path.Split(","c).Select(Function(x) String.Format("{1}{0}{1}", x.ToLower(), "|")))
+        Dim searchablePath As String = String.Join(" ", path.Split(","c).Select(Function(id) String.Format("|{0}|", id.ToLower())))
         If e.Fields.ContainsKey("searchablePath") Then
             e.Fields("searchablePath") = searchablePath
         Else

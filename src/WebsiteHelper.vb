@@ -77,7 +77,7 @@ Public Class WebsiteHelper
     Private Shared Function GetTemplatesInternal(groupname As String) As Dictionary(Of Type, String)
         ' An empty group name returns a new empty dictionary and never starts the scan.
         If String.IsNullOrEmpty(groupname) Then
-            Return New Dictionary(Of Type, String) From {}
+            Return New Dictionary(Of Type, String)
         End If
         If m_templates Is Nothing Then
             SyncLock m_templatesLock
@@ -90,15 +90,15 @@ Public Class WebsiteHelper
                     For Each assembly As Assembly In BuildManager.GetReferencedAssemblies
                         For Each attribute As CALRIBEX.Umbraco.Attribute.TemplateAttribute In assembly.GetCustomAttributes(Of CALRIBEX.Umbraco.Attribute.TemplateAttribute)
                             ' Lowering the name puts Header and header in the same group.
-                            Dim tg As String = attribute.GroupName.ToLower
-                            If Not templates.ContainsKey(tg) Then
-                                templates.Add(tg, New Dictionary(Of Type, String))
+                            Dim templateGroup As String = attribute.GroupName.ToLower
+                            If Not templates.ContainsKey(templateGroup) Then
+                                templates.Add(templateGroup, New Dictionary(Of Type, String))
                             End If
-                            Dim m As Dictionary(Of Type, String) = templates.Item(tg)
+                            Dim groupTemplates As Dictionary(Of Type, String) = templates.Item(templateGroup)
                             ' When two attributes map the same type in one group, the first
                             ' one read is kept.
-                            If Not m.ContainsKey(attribute.Type) Then
-                                m.Add(attribute.Type, attribute.Location)
+                            If Not groupTemplates.ContainsKey(attribute.Type) Then
+                                groupTemplates.Add(attribute.Type, attribute.Location)
                             End If
                         Next
                     Next
@@ -107,13 +107,13 @@ Public Class WebsiteHelper
             End SyncLock
         End If
 
-        Dim g As String = groupname.ToLower
+        Dim key As String = groupname.ToLower
 
-        If m_templates.ContainsKey(g) Then
+        If m_templates.ContainsKey(key) Then
             ' Returns the shared dictionary itself, not a copy.
-            Return m_templates(g)
+            Return m_templates(key)
         Else
-            Return New Dictionary(Of Type, String) From {}
+            Return New Dictionary(Of Type, String)
         End If
     End Function
 
@@ -162,30 +162,28 @@ Public Class WebsiteHelper
     Public Shared Function GetRootNode() As IPublishedContent
         ' A found root is cached in HttpContext.Items for the rest of the request. A miss is
         ' not cached and is looked up again on each call.
-        Dim i As IPublishedContent = HttpContext.Current.Items("CALRIBEX_CONTENT_ROOT_NODE")
-        If i Is Nothing Then
-            If i Is Nothing Then
-                ' lookup by authority
-                i = GetRootNode(HttpContext.Current.Request.Url.Authority)
-            End If
-            If i Is Nothing Then
+        Dim root As IPublishedContent = HttpContext.Current.Items("CALRIBEX_CONTENT_ROOT_NODE")
+        If root Is Nothing Then
+            ' lookup by authority
+            root = GetRootNode(HttpContext.Current.Request.Url.Authority)
+            If root Is Nothing Then
                 ' lookup with trailing slash
-                i = GetRootNode(HttpContext.Current.Request.Url.Authority + "/")
+                root = GetRootNode(HttpContext.Current.Request.Url.Authority + "/")
             End If
             Dim baseUrl As String = WebsiteHelper.GetBaseUrl(HttpContext.Current)
-            If i Is Nothing Then
+            If root Is Nothing Then
                 ' lookup without trailing slash
-                i = GetRootNode(baseUrl.Substring(0, baseUrl.Length - 1))
+                root = GetRootNode(baseUrl.Substring(0, baseUrl.Length - 1))
             End If
-            If i Is Nothing Then
+            If root Is Nothing Then
                 ' lookup with trailing slash
-                i = GetRootNode(baseUrl)
+                root = GetRootNode(baseUrl)
             End If
-            If Not i Is Nothing Then
-                HttpContext.Current.Items("CALRIBEX_CONTENT_ROOT_NODE") = i
+            If Not root Is Nothing Then
+                HttpContext.Current.Items("CALRIBEX_CONTENT_ROOT_NODE") = root
             End If
         End If
-        Return i
+        Return root
     End Function
 
     Public Shared Function GetRootNode(domainName As String) As IPublishedContent
@@ -209,12 +207,12 @@ Public Class WebsiteHelper
         If Not url.StartsWith("http://") And Not url.StartsWith("https://") Then
             Return False
         End If
-        Dim a As Uri = Nothing
+        Dim absoluteUrl As Uri = Nothing
         ' A malformed URL, such as one without a host, is not external.
-        If Not Uri.TryCreate(url, UriKind.Absolute, a) Then Return False
+        If Not Uri.TryCreate(url, UriKind.Absolute, absoluteUrl) Then Return False
         ' Compares hosts only, ignoring case, port and scheme, so another port on the same
         ' host counts as internal.
-        Return Not String.Equals(a.DnsSafeHost, HttpContext.Current.Request.Url.DnsSafeHost, StringComparison.InvariantCultureIgnoreCase)
+        Return Not String.Equals(absoluteUrl.DnsSafeHost, HttpContext.Current.Request.Url.DnsSafeHost, StringComparison.InvariantCultureIgnoreCase)
     End Function
 
     Public Shared Function GetWebsite() As IPublishedContent
@@ -299,7 +297,7 @@ Public Class WebsiteHelper
         ' Without an Umbraco context or a node no search runs and an empty list is returned.
         If UmbracoContext.Current Is Nothing OrElse content Is Nothing Then Return New List(Of IPublishedContent)
 
-        Dim h As UmbracoHelper = New UmbracoHelper(UmbracoContext.Current)
+        Dim helper As UmbracoHelper = New UmbracoHelper(UmbracoContext.Current)
 
         ' Uses the Examine searcher named ExternalSearcher.
         Dim providerExternal = Examine.ExamineManager.Instance.SearchProviderCollection("ExternalSearcher")
@@ -310,7 +308,7 @@ Public Class WebsiteHelper
         For Each searchResult As Examine.SearchResult In providerExternal.Search(searchCriteriaExternal.Compile)
             ' Results are turned into published content by id, in the order the search returns
             ' them.
-            searchResults.Add(h.TypedContent(searchResult.Id))
+            searchResults.Add(helper.TypedContent(searchResult.Id))
         Next
         Return searchResults
 

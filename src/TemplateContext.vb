@@ -174,8 +174,8 @@ Public Class TemplateContext
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetOriginalImageUrl(content As IPublishedContent, field As String) As String
-        Dim propertyTypeAlias = GetPropertyEditorAlias(content, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(content, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MediaPicker", "Umbraco.MediaPicker2", "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlByMediaPicker(content, field)
             Case "Umbraco.ImageCropper", "Umbraco.UploadField"
@@ -244,8 +244,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetImageUrl(node As IPublishedContent, field As String, width As Integer, height As Integer) As String
-        Dim propertyTypeAlias = GetPropertyEditorAlias(node, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(node, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MediaPicker", "Umbraco.MediaPicker2", "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlByMediaPicker(node, field, width, height)
             Case "Umbraco.ImageCropper", "Umbraco.UploadField"
@@ -256,8 +256,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetImageUrl(node As IPublishedContent, field As String, crop As String) As String
-        Dim propertyTypeAlias = GetPropertyEditorAlias(node, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(node, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MediaPicker", "Umbraco.MediaPicker2", "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlByMediaPicker(node, field, crop)
             Case "Umbraco.ImageCropper", "Umbraco.UploadField"
@@ -271,7 +271,7 @@ Public Class TemplateContext
     Private Function GetImageUrlByCropper(content As IPublishedContent, field As String) As Object
         ' Unlike the media-picker variant, which returns the raw media URL, this "original" still
         ' goes through GetCropUrl with quality 80 and the focal point.
-        Return content.GetCropUrl(propertyAlias:=field, quality:=80, preferFocalPoint:=True)
+        Return content.GetCropUrl(propertyAlias:=field, quality:=Constants.IMAGE_QUALITY, preferFocalPoint:=True)
     End Function
 
     Private Function GetImageUrlByCropper(content As IPublishedContent, field As String, crop As String) As String
@@ -279,14 +279,14 @@ Public Class TemplateContext
         If Not String.IsNullOrEmpty(url) Then
             ' Quality is appended with "&", so this relies on the crop URL already carrying a
             ' query string. An empty crop URL returns Nothing, not String.Empty.
-            Return String.Format("{0}&quality={1}", url, 80)
+            Return String.Format("{0}&quality={1}", url, Constants.IMAGE_QUALITY)
         End If
         Return Nothing
     End Function
 
     Private Function GetImageUrlByCropper(content As IPublishedContent, field As String, width As Integer, height As Integer) As String
         ' Crop mode fills the exact width and height, keeping the focal point where one is set.
-        Return content.GetCropUrl(width, height, field, quality:=80, imageCropMode:=ImageCropMode.Crop, preferFocalPoint:=True)
+        Return content.GetCropUrl(width, height, field, quality:=Constants.IMAGE_QUALITY, imageCropMode:=ImageCropMode.Crop, preferFocalPoint:=True)
     End Function
 
     Private Function GetImageUrlByMediaPicker(content As IPublishedContent, field As String) As String
@@ -305,7 +305,7 @@ Public Class TemplateContext
         If [property].HasValue Then
             Dim media = DirectCast([property].Value, IPublishedContent)
             If media IsNot Nothing Then
-                Return media.GetCropUrl(propertyAlias:="umbracoFile", cropAlias:=crop, quality:=80, preferFocalPoint:=True)
+                Return media.GetCropUrl(propertyAlias:="umbracoFile", cropAlias:=crop, quality:=Constants.IMAGE_QUALITY, preferFocalPoint:=True)
             End If
         End If
         Return String.Empty
@@ -316,7 +316,7 @@ Public Class TemplateContext
         If [property].HasValue Then
             Dim media = DirectCast([property].Value, IPublishedContent)
             If media IsNot Nothing Then
-                Return media.GetCropUrl(width, height, "umbracoFile", quality:=80, imageCropMode:=ImageCropMode.Crop, preferFocalPoint:=True)
+                Return media.GetCropUrl(width, height, "umbracoFile", quality:=Constants.IMAGE_QUALITY, imageCropMode:=ImageCropMode.Crop, preferFocalPoint:=True)
             End If
         End If
         Return String.Empty
@@ -327,8 +327,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetImageUrlByMaxDimensions(node As IPublishedContent, field As String, width As Integer, height As Integer) As String
-        Dim propertyTypeAlias = GetPropertyEditorAlias(node, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(node, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MediaPicker", "Umbraco.MediaPicker2", "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlByMaxDimensionsByMediaPicker(node, field, width, height)
             ' Only the image cropper is handled here. An upload field, accepted by the other image
@@ -343,13 +343,13 @@ Public Class TemplateContext
     Private Function GetImageUrlByMaxDimensionsByCropper(content As IPublishedContent, field As String, maxWidth As Integer, maxHeight As Integer) As String
         ' Max mode bounds the image by both dimensions instead of cropping it to fill them, unlike
         ' the fixed-size methods that use Crop.
-        Return content.GetCropUrl(maxWidth, maxHeight, field, quality:=80, imageCropMode:=ImageCropMode.Max, preferFocalPoint:=True)
+        Return content.GetCropUrl(maxWidth, maxHeight, field, quality:=Constants.IMAGE_QUALITY, imageCropMode:=ImageCropMode.Max, preferFocalPoint:=True)
     End Function
 
     Private Function GetImageUrlByMaxDimensionsByMediaPicker(node As IPublishedContent, field As String, maxWidth As Integer, maxHeight As Integer) As String
         Dim image As IPublishedContent = node.GetProperty(field).Value
         If image IsNot Nothing Then
-            Return image.GetCropUrl(maxWidth, maxHeight, "umbracoFile", quality:=80, imageCropMode:=ImageCropMode.Max, preferFocalPoint:=True)
+            Return image.GetCropUrl(maxWidth, maxHeight, "umbracoFile", quality:=Constants.IMAGE_QUALITY, imageCropMode:=ImageCropMode.Max, preferFocalPoint:=True)
         Else
             Return String.Empty
         End If
@@ -397,8 +397,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetOriginalImageUrls(content As IPublishedContent, field As String) As IEnumerable(Of String)
-        Dim propertyTypeAlias = GetPropertyEditorAlias(content, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(content, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MultipleMediaPicker"
                 Return GetOriginalImageUrlsByMediaPicker(content, field)
             Case Else
@@ -435,8 +435,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetImageUrls(content As IPublishedContent, field As String, width As Integer, height As Integer) As IEnumerable(Of String)
-        Dim propertyTypeAlias = GetPropertyEditorAlias(content, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(content, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlsByMediaPicker(content, field, width, height)
             Case Else
@@ -446,7 +446,7 @@ Public Class TemplateContext
 
     Private Function GetImageUrlsByMediaPicker(content As IPublishedContent, name As String, width As Integer, height As Integer) As IEnumerable(Of String)
         Dim nodes = GetMediaCollection(content, name)
-        Return nodes.Select(Function(i) i.GetCropUrl(width, height, "umbracoFile", quality:=80, imageCropMode:=ImageCropMode.Crop, preferFocalPoint:=True))
+        Return nodes.Select(Function(i) i.GetCropUrl(width, height, "umbracoFile", quality:=Constants.IMAGE_QUALITY, imageCropMode:=ImageCropMode.Crop, preferFocalPoint:=True))
     End Function
 
     Public Function GetImageUrls(field As String, crop As String) As IEnumerable(Of String)
@@ -454,8 +454,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetImageUrls(content As IPublishedContent, field As String, crop As String) As IEnumerable(Of String)
-        Dim propertyTypeAlias = GetPropertyEditorAlias(content, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(content, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlsByMediaPicker(content, field, crop)
             Case Else
@@ -465,7 +465,7 @@ Public Class TemplateContext
 
     Private Function GetImageUrlsByMediaPicker(content As IPublishedContent, name As String, crop As String) As IEnumerable(Of String)
         Dim nodes = GetMediaCollection(content, name)
-        Return nodes.Select(Function(i) i.GetCropUrl(propertyAlias:="umbracoFile", cropAlias:=crop, quality:=80, preferFocalPoint:=True))
+        Return nodes.Select(Function(i) i.GetCropUrl(propertyAlias:="umbracoFile", cropAlias:=crop, quality:=Constants.IMAGE_QUALITY, preferFocalPoint:=True))
     End Function
 
     Public Function GetImageUrlsByMaxDimensions(field As String, maxWidth As Integer, maxHeight As Integer) As IEnumerable(Of String)
@@ -473,8 +473,8 @@ Public Class TemplateContext
     End Function
 
     Public Function GetImageUrlsByMaxDimensions(content As IPublishedContent, field As String, maxWidth As Integer, maxHeight As Integer) As IEnumerable(Of String)
-        Dim propertyTypeAlias = GetPropertyEditorAlias(content, field)
-        Select Case propertyTypeAlias
+        Dim propertyEditorAlias = GetPropertyEditorAlias(content, field)
+        Select Case propertyEditorAlias
             Case "Umbraco.MultipleMediaPicker"
                 Return GetImageUrlsByMaxDimensionsByMediaPicker(content, field, maxWidth, maxHeight)
             Case Else
@@ -484,7 +484,7 @@ Public Class TemplateContext
 
     Private Function GetImageUrlsByMaxDimensionsByMediaPicker(content As IPublishedContent, name As String, maxWidth As Integer, maxHeight As Integer) As IEnumerable(Of String)
         Dim nodes = GetMediaCollection(content, name)
-        Return nodes.Select(Function(i) i.GetCropUrl(maxWidth, maxHeight, "umbracoFile", quality:=80, imageCropMode:=ImageCropMode.Max, preferFocalPoint:=True))
+        Return nodes.Select(Function(i) i.GetCropUrl(maxWidth, maxHeight, "umbracoFile", quality:=Constants.IMAGE_QUALITY, imageCropMode:=ImageCropMode.Max, preferFocalPoint:=True))
     End Function
 
     ''' <summary>
@@ -791,8 +791,8 @@ Public Class TemplateContext
     Private Function GetPropertyEditorAlias(content As IPublishedContent, field As String) As String
         ' This checks the content type's definition, not the stored value. A field that is defined
         ' but empty passes, and an undefined field throws.
-        Dim propertyTypeAlias = content.ContentType.GetPropertyType(field)
-        If propertyTypeAlias IsNot Nothing Then Return propertyTypeAlias.PropertyEditorAlias
+        Dim propertyType = content.ContentType.GetPropertyType(field)
+        If propertyType IsNot Nothing Then Return propertyType.PropertyEditorAlias
         ' ThrowInvalidField always throws, so the Return after it only satisfies the compiler.
         ThrowInvalidField(content, field)
         Return Nothing

@@ -99,9 +99,9 @@ Namespace Controls
                 Else
                     'Get the first available template available (which is thus not within the templategroup at a higher level
                     'Otherwise check for an inherited object ....
-                    templateLocation = (From m_template In m_templates Where m_template.Key.IsAssignableFrom(objType) Select m_template).FirstOrDefault().Value
+                    templateLocation = (From registered In m_templates Where registered.Key.IsAssignableFrom(objType) Select registered).FirstOrDefault().Value
 
-                    'If no default image is found, try to use the one in the TemplateGroupName
+                    'If no registered template is found, try to use the one in the TemplateGroupName
                     If String.IsNullOrEmpty(templateLocation) AndAlso String.IsNullOrEmpty(TemplateGroupName) = False Then
                         templateLocation = WebsiteHelper.GetTemplate(TemplateGroupName, objType)
                     End If

@@ -54,8 +54,8 @@ Public Class PageElement
             ' Needs Content and its Parent to be set; returns -1 when no sibling matches.
             Dim idx As Integer
 
-            For Each ditem As IPublishedContent In Me.TemplateContext.Content.Parent.Children
-                If ditem.Id = Me.TemplateContext.Content.Id Then
+            For Each sibling As IPublishedContent In Me.TemplateContext.Content.Parent.Children
+                If sibling.Id = Me.TemplateContext.Content.Id Then
                     Return idx
                 Else
                     idx += 1
@@ -284,15 +284,11 @@ Public Class DynamicContentBuilder
     Private m_rootNodeAlias As String
     Private m_maxAmountOfElements As Integer
     Private m_itemCount As Integer
-    ''' <summary>
-    ''' Declared without a type, so held as Object and read through CBool.
-    ''' </summary>
-    Private m_isChildControlsCreated = False
-    Private m_skipIfMacroNotFound = False
+    Private m_isChildControlsCreated As Boolean = False
+    Private m_skipIfMacroNotFound As Boolean = False
     Private m_registeredControls As New Dictionary(Of String, String)
 #End Region
 
-#Region "DynamicContentBuilder_Init_protected"
     Protected Overrides Sub OnInit(e As EventArgs)
         MyBase.OnInit(e)
         ' Without a node set by a parent, the root is looked up under the current page; SetNode
@@ -303,7 +299,6 @@ Public Class DynamicContentBuilder
         End If
         Me.EnsureChildControls()
     End Sub
-#End Region
 
 #Region "Public API"
 
@@ -314,7 +309,7 @@ Public Class DynamicContentBuilder
     ''' <returns>Boolean indicating sensitive macro behaviour</returns>
     Public Property SkipIfMacroNotFound As Boolean
         Get
-            Return CBool(m_skipIfMacroNotFound)
+            Return m_skipIfMacroNotFound
         End Get
         Set(ByVal value As Boolean)
             m_skipIfMacroNotFound = value
@@ -334,7 +329,7 @@ Public Class DynamicContentBuilder
         Dim rootContent As IPublishedContent = (From i In content.Children Where i.DocumentTypeAlias = RootNodeAlias).FirstOrDefault
         Me.SetNode(rootContent)
         'Invoke childcontrolcreation if controls are already created.
-        If CBool(m_isChildControlsCreated) Then
+        If m_isChildControlsCreated Then
             CreateChildControls()
         End If
     End Sub
@@ -397,8 +392,6 @@ Public Class DynamicContentBuilder
     End Sub
 #End Region
 
-#Region "DynamicContentBuilder_CreateChildControls_protected"
-
     ''' <summary>
     ''' Overridden method to implement a dynamic child control creation based on the content that is attributed
     ''' to this control as TemplateContext. Overrides base behaviour on CreateChildControls.
@@ -450,9 +443,7 @@ Public Class DynamicContentBuilder
 
         m_isChildControlsCreated = True
     End Sub
-#End Region
 
-#Region "DynamicContentBuilder_Rootnode_public"
     ''' <summary>
     ''' Abstract property to communicate the documenttype for the rootnode on which this dynamic content builde should work.
     ''' </summary>
@@ -473,8 +464,6 @@ Public Class DynamicContentBuilder
         End Set
     End Property
 
-
-#End Region
 End Class
 #End Region
 

@@ -19,7 +19,7 @@ Namespace Controls.StructuredData.Serialization
 			writer.WriteStartArray()
 
 			' An event with no dates produces an empty "@graph" array.
-			For Each date_iterator In evt.Dates
+			For Each occurrence In evt.Dates
 				writer.WriteStartObject()
 
 				writer.WritePropertyName("@context")
@@ -43,15 +43,15 @@ Namespace Controls.StructuredData.Serialization
 
 
 				writer.WritePropertyName("startDate")
-				writer.WriteValue(date_iterator.StartDate)
+				writer.WriteValue(occurrence.StartDate)
 
 				writer.WritePropertyName("endDate")
 				' With no end date, the end is one day after the start. For example, a start of
 				' 10:00 on the 5th gives an end of 10:00 on the 6th.
-				If date_iterator.EndDate.HasValue = True Then
-					writer.WriteValue(date_iterator.EndDate)
+				If occurrence.EndDate.HasValue = True Then
+					writer.WriteValue(occurrence.EndDate)
 				Else
-					writer.WriteValue(date_iterator.StartDate.AddDays(1))
+					writer.WriteValue(occurrence.StartDate.AddDays(1))
 				End If
 
 				writer.WritePropertyName("image")
